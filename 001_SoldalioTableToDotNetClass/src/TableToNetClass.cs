@@ -21,7 +21,7 @@ namespace Soldalio.TableToDotNetClass
 			vb,
 			cs,
 			js,
-			vj
+			vjs
 		}
 
 		public void DoWork(TableToNetClass.Provider provider, string FileName , string TableName, string InConnection)
