@@ -230,9 +230,8 @@ namespace Soldalio.TableToDotNetClass
 			method.Name = "Update";
 			method.Attributes = MemberAttributes.Public;
 
-			CodeSnippetStatement UpdateStatment = new CodeSnippetStatement();
 			// The generated Update contains only a call to Insert.
-			UpdateStatment.Value = "Insert();";
+			CodeExpressionStatement UpdateStatment = new CodeExpressionStatement(new CodeMethodInvokeExpression(null, "Insert"));
 			method.Statements.Add(UpdateStatment);
 
 			return method;
@@ -289,9 +288,9 @@ namespace Soldalio.TableToDotNetClass
 			method.Statements.Add(con_open);
 
 
-			CodeSnippetStatement cmd_Execute = new CodeSnippetStatement();
-			cmd_Execute.Value = "Command.ExecuteNonQuery();";
-			method.Statements.Add(cmd_Execute);
+			CodeMethodReferenceExpression cmd_Execute = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Command"), "ExecuteNonQuery");
+			CodeExpressionStatement cmd_execute = new CodeExpressionStatement(new CodeMethodInvokeExpression(cmd_Execute));
+			method.Statements.Add(cmd_execute);
 
 			CodeMethodReferenceExpression con_Close = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Connection"), "Close");
 			CodeExpressionStatement con_close = new CodeExpressionStatement(new CodeMethodInvokeExpression(con_Close));
