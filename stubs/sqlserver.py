@@ -94,14 +94,18 @@ def done(status=0, count=0):
     return b'\xfd' + struct.pack('<HHQ', status, 0xc1, count)
 
 
+def token(kind, body):
+    """A token whose body follows its two-byte length."""
+    return bytes([kind]) + struct.pack('<H', len(body)) + body
+
+
 def error(message):
     body = struct.pack('<iBB', 50000, 1, 16) + us_varchar(message) + b_varchar('sqlserver.py') + b_varchar('') + struct.pack('<i', 1)
-    return b'\xaa' + struct.pack('<H', len(body)) + body + done(2)
+    return token(0xaa, body) + done(2)
 
 
 def env_change(kind, new, old=b'\x00'):
-    body = bytes([kind]) + new + old
-    return b'\xe3' + struct.pack('<H', len(body)) + body
+    return token(0xe3, bytes([kind]) + new + old)
 
 
 def result(names, rows):
@@ -139,10 +143,8 @@ def rpc_params(data):
         if kind in (0xa7, 0xaf, 0xe7, 0xef):
             pos += 8
             size = struct.unpack_from('<H', data, pos)[0]
-            value = None if size == 0xffff else data[pos + 2:pos + 2 + size]
+            value = None if size == 0xffff else data[pos + 2:pos + 2 + size].decode('utf-16-le' if kind in (0xe7, 0xef) else 'latin-1')
             pos += 2 + (0 if value is None else size)
-            if value is not None:
-                value = value.decode('utf-16-le' if kind in (0xe7, 0xef) else 'latin-1')
         elif kind == 0x26:
             size = data[pos + 2]
             value = int.from_bytes(data[pos + 3:pos + 3 + size], 'little', signed=True) if size else None
@@ -187,7 +189,7 @@ class Connection(socketserver.BaseRequestHandler):
                 offset, length = struct.unpack_from('<HH', data, 68)
                 db = database(data[offset:offset + 2 * length].decode('utf-16-le') or 'master')
                 ack = b'\x01\x74\x00\x00\x04' + b_varchar('sqlserver.py') + b'\x0b\x00\x00\x00'
-                self.send(b'\xad' + struct.pack('<H', len(ack)) + ack
+                self.send(token(0xad, ack)
                           + env_change(1, b_varchar(db.name)) + env_change(7, b'\x05' + COLLATION) + done())
             elif kind in (0x01, 0x03):  # SQL batch, RPC
                 try:
