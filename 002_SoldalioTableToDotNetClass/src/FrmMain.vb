@@ -29,6 +29,7 @@ Partial Public Class FrmMain
 
     Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         ddTables.Items.Clear()
+        btnOK.Enabled = False
 
         ConString = txtConnect.Text.Trim
 
@@ -219,7 +220,8 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ddTables_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ddTables.SelectedIndexChanged
-        ' btnOK starts disabled and is enabled only here.
-        btnOK.Enabled = True
+        ' btnOK starts disabled, is disabled again on connecting and is enabled only here, while a
+        ' table is selected.
+        btnOK.Enabled = ddTables.SelectedItems.Count > 0
     End Sub
 End Class
