@@ -126,13 +126,19 @@ namespace Soldalio.TableToDotNetClass
 			Command.Parameters.AddWithValue("@TableName", TableName);
 			Sql.Close();
 			
-			Connection.Open();
-			SqlDataAdapter da = new SqlDataAdapter(Command);
-			// Columns is kept on the instance because CreateInsertMethod reads it again. It must
-			// therefore be filled before the methods are built at line 179.
-			da.Fill(Columns);
-			Connection.Close();
-			Connection.Dispose();
+			try
+			{
+				Connection.Open();
+				SqlDataAdapter da = new SqlDataAdapter(Command);
+				// Columns is kept on the instance because CreateInsertMethod reads it again. It must
+				// therefore be filled before the methods are built.
+				da.Fill(Columns);
+			}
+			finally
+			{
+				Connection.Close();
+				Connection.Dispose();
+			}
 			
 			// The class is named after the table exactly as given and placed in the namespace
 			// "Table".
