@@ -291,20 +291,23 @@ namespace Soldalio.TableToDotNetClass
 
 			CodeMethodReferenceExpression con_Open = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Connection"), "Open");
 			CodeExpressionStatement con_open = new CodeExpressionStatement(new CodeMethodInvokeExpression(con_Open));
-			method.Statements.Add(con_open);
+			// The connection is closed and disposed even when the procedure fails.
+			CodeTryCatchFinallyStatement con_try = new CodeTryCatchFinallyStatement();
+			method.Statements.Add(con_try);
+			con_try.TryStatements.Add(con_open);
 
 
 			CodeMethodReferenceExpression cmd_Execute = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Command"), "ExecuteNonQuery");
 			CodeExpressionStatement cmd_execute = new CodeExpressionStatement(new CodeMethodInvokeExpression(cmd_Execute));
-			method.Statements.Add(cmd_execute);
+			con_try.TryStatements.Add(cmd_execute);
 
 			CodeMethodReferenceExpression con_Close = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Connection"), "Close");
 			CodeExpressionStatement con_close = new CodeExpressionStatement(new CodeMethodInvokeExpression(con_Close));
-			method.Statements.Add(con_close);
+			con_try.FinallyStatements.Add(con_close);
 
 			CodeMethodReferenceExpression con_Dispose = new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("Connection"), "Dispose");
 			CodeExpressionStatement con_dispose = new CodeExpressionStatement(new CodeMethodInvokeExpression(con_Dispose));
-			method.Statements.Add(con_dispose);
+			con_try.FinallyStatements.Add(con_dispose);
 
 
 			return method;

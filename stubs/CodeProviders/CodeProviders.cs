@@ -99,6 +99,11 @@ namespace CodeProviders
 					WriteBlock("else", c.FalseStatements, indent);
 				}
 			}
+			else if(s is CodeTryCatchFinallyStatement)
+			{
+				WriteBlock("try", ((CodeTryCatchFinallyStatement)s).TryStatements, indent);
+				WriteBlock("finally", ((CodeTryCatchFinallyStatement)s).FinallyStatements, indent);
+			}
 			else
 			{
 				Output.WriteLine(indent + Statement(s) + ";");
