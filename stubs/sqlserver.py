@@ -1,7 +1,8 @@
 #!/usr/bin/env python3
 """Stand-in for SQL Server, which can't be had here. It speaks the part of TDS that
-System.Data.SqlClient uses (PRELOGIN, LOGIN7, SQL batches, sp_executesql calls) on 127.0.0.1
-and keeps each database in SQLite, with the catalogue views the program reads.
+System.Data.SqlClient uses (PRELOGIN, LOGIN7, SQL batches, sp_executesql and stored procedure
+calls) on 127.0.0.1 and keeps each database in SQLite, with the catalogue views the program reads.
+A stored procedure's body is kept as SQLite SQL that names its parameters as @name.
 
     python3 stubs/sqlserver.py [--port N] [SCRIPT.sql ...]
 
@@ -14,7 +15,9 @@ TYPES = {'image': 34, 'text': 35, 'uniqueidentifier': 36, 'date': 40, 'time': 41
          'tinyint': 48, 'smallint': 52, 'int': 56, 'smalldatetime': 58, 'real': 59, 'money': 60,
          'datetime': 61, 'float': 62, 'ntext': 99, 'bit': 104, 'decimal': 106, 'numeric': 108,
          'smallmoney': 122, 'bigint': 127, 'varbinary': 165, 'varchar': 167, 'binary': 173,
-         'char': 175, 'nvarchar': 231, 'nchar': 239, 'xml': 241}
+         'char': 175, 'nvarchar': 231, 'nchar': 239, 'xml': 241, 'sysname': 231}
+# The types whose user type id differs from the system type id they share.
+USER_TYPES = {'sysname': 256}
 COLLATION = b'\x09\x04\xd0\x00\x34'  # Latin1_General_CI_AS
 PACKET = 4096
 
@@ -29,12 +32,13 @@ class Database:
         self.sql = sqlite3.connect(':memory:', check_same_thread=False)
         self.sql.create_function('object_id', 1, self.object_id)
         self.sql.create_function('OBJECTPROPERTY', 2, self.object_property)
+        self.procedures = {}
         self.sql.executescript('''
             create temp table sysobjects (name, id, xtype);
-            create temp table syscolumns (id, name, colid, xtype, prec, scale, isnullable);
-            create temp table systypes (name, xtype);
+            create temp table syscolumns (id, name, colid, xtype, xusertype, prec, scale, isnullable);
+            create temp table systypes (name, xtype, xusertype);
             create temp table syscomments (id, colid, text);''')
-        self.sql.executemany('insert into systypes values (?, ?)', TYPES.items())
+        self.sql.executemany('insert into systypes values (?, ?, ?)', [(n, x, USER_TYPES.get(n, x)) for n, x in TYPES.items()])
 
     def object_id(self, name):
         row = self.sql.execute("select rowid from sqlite_master where type = 'table' and name = ? collate nocase",
@@ -55,8 +59,9 @@ class Database:
             self.sql.execute("insert into sysobjects values (?, ?, 'U')", (table, id))
             for colid, name, declared, notnull, _, _ in self.sql.execute('select * from pragma_table_info(?)', (table,)).fetchall():
                 m = re.match(r'\s*(\w*)\s*(?:\(\s*(-?\d+)\s*(?:,\s*(\d+)\s*)?\))?', declared)
-                self.sql.execute('insert into syscolumns values (?, ?, ?, ?, ?, ?, ?)',
-                                 (id, name, colid + 1, TYPES.get(m.group(1).lower()),
+                type = m.group(1).lower()
+                self.sql.execute('insert into syscolumns values (?, ?, ?, ?, ?, ?, ?, ?)',
+                                 (id, name, colid + 1, TYPES.get(type), USER_TYPES.get(type, TYPES.get(type)),
                                   *(g and int(g) for g in m.group(2, 3)), 0 if notnull else 1))
 
     def run(self, text, params=None):
@@ -67,7 +72,12 @@ class Database:
         with self.lock:
             self.refresh_catalogue()
             if params is None:
-                self.sql.executescript(text)
+                for batch in re.split(r'^\s*go\s*$', text, flags=re.I | re.M):
+                    procedure = re.match(r'\s*create\s+proc(?:edure)?\s+(\w+).*?\bas\b(.*)', batch, re.I | re.S)
+                    if procedure:
+                        self.procedures[procedure.group(1).lower()] = procedure.group(2)
+                    else:
+                        self.sql.executescript(batch)
                 return None, []
             cursor = self.sql.execute(text, params)
             rows = cursor.fetchall()
@@ -129,10 +139,11 @@ def result(names, rows):
     return out + done(0x10, len(rows))
 
 
-def rpc_params(data):
-    """The statement and named values of an sp_executesql call."""
+def rpc_params(data, procedures):
+    """The statement and named values of an sp_executesql or stored procedure call."""
     pos = struct.unpack_from('<I', data)[0]
     length = struct.unpack_from('<H', data, pos)[0]
+    procedure = data[pos + 2:pos + 2 + 2 * length].decode('utf-16-le') if length != 0xffff else None
     pos += 4 if length == 0xffff else 2 + 2 * length
     pos += 2
     values = []
@@ -152,8 +163,13 @@ def rpc_params(data):
         else:
             raise ValueError('parameter type 0x%02x is not supported' % kind)
         values.append((name, value))
-    statement = values[0][1]
-    return statement, {name.lstrip('@'): value for name, value in values[2:]}
+    if procedure is None:  # sp_executesql, by its id: the statement, the declarations, the values
+        statement, values = values[0][1], values[2:]
+    elif procedure.lower() in procedures:
+        statement = procedures[procedure.lower()]
+    else:
+        raise ValueError("Could not find stored procedure '%s'." % procedure)
+    return statement, {name.lstrip('@'): value for name, value in values}
 
 
 class Connection(socketserver.BaseRequestHandler):
@@ -196,7 +212,7 @@ class Connection(socketserver.BaseRequestHandler):
                     if kind == 0x01:
                         statement, params = data[struct.unpack_from('<I', data)[0]:].decode('utf-16-le'), {}
                     else:
-                        statement, params = rpc_params(data)
+                        statement, params = rpc_params(data, db.procedures)
                     self.send(result(*db.run(statement, params)))
                 except Exception as e:
                     self.send(error(str(e)))

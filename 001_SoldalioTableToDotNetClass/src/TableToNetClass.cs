@@ -15,6 +15,8 @@ namespace Soldalio.TableToDotNetClass
 	public class TableToNetClass
 	{
 		public DataTable Columns = new DataTable();
+		// The generated Insert and GetList connect with the connection string the class was made from.
+		string ConnectionString;
 
 		public enum Provider
 		{
@@ -98,6 +100,7 @@ namespace Soldalio.TableToDotNetClass
 			CodeNamespaceImport[] imports = new CodeNamespaceImport[4] {systemImport, systemIOImport, systemDataImport, systemDataSqlClientImport};
 			nameSpace.Imports.AddRange(imports);
 
+			ConnectionString = InConnection;
 			SqlConnection Connection = new SqlConnection(InConnection);
 
 			SqlCommand Command = Connection.CreateCommand();
@@ -114,7 +117,7 @@ namespace Soldalio.TableToDotNetClass
 					sc.colid,
 					scom.text
 				from syscolumns as sc
-				inner join systypes as st on st.xtype = sc.xtype
+				inner join systypes as st on st.xusertype = sc.xusertype
 				left outer join syscomments as scom on scom.colid = sc.colid and scom.id = sc.id
 				where sc.id = object_id(@TableName)
 
@@ -182,10 +185,11 @@ namespace Soldalio.TableToDotNetClass
 					TrimStatement.Left = new CodeVariableReferenceExpression("value");
 					// A variable reference is written out verbatim as a name, so this emits "value
 					// = value.Trim()" in every target language. It is added before the set
-					// statement at line 172, so the length check sees the trimmed value.
+					// statement, so the length check sees the trimmed value.
 					TrimStatement.Right = new CodeVariableReferenceExpression("value.Trim()");
 
-					Prop.SetStatements.Add(TrimStatement);
+					// A null value is not trimmed.
+					Prop.SetStatements.Add(new CodeConditionStatement(new CodeBinaryOperatorExpression(new CodeVariableReferenceExpression("value"), CodeBinaryOperatorType.IdentityInequality, new CodePrimitiveExpression(null)), TrimStatement));
 				}
 				CodeStatement SetStatment = CreateSetCodeStatment(FieldName, FieldType, Precision, Scale);
 				CodeStatement GetStatment = CreateGetCodeStatment(FieldName, FieldType, Precision, Scale);
@@ -250,7 +254,7 @@ namespace Soldalio.TableToDotNetClass
 			
 			method.Name = "Insert";
 
-			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection)));
+			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
 			method.Statements.Add(c1);
 
 			// The command text is the table name plus "Insert", which must name an existing stored
@@ -323,7 +327,7 @@ namespace Soldalio.TableToDotNetClass
 			method.ReturnType = RetTypeRef;
 
 
-			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection)));
+			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
 			method.Statements.Add(c1);
 
 			// The command text is the table name plus "Select", run as a stored procedure.
@@ -340,12 +344,13 @@ namespace Soldalio.TableToDotNetClass
 			CodeSnippetStatement Snippet = new CodeSnippetStatement();
 
 			// Snippets are emitted verbatim and are not translated by the provider. VB needs its
-			// own syntax without semicolons, while C#, JScript and J# share the C-style form.
+			// own syntax without semicolons, while C#, JScript and J# share the C-style form, JScript
+			// declaring dt in its own way.
 			if(provider != Provider.vb)
 			{
 				Snippet.Value = Environment.NewLine +
 					"da.SelectCommand = Command;" + Environment.NewLine +
-					"DataTable dt=new DataTable();" + Environment.NewLine +
+					(provider == Provider.js ? "var dt : DataTable = new DataTable();" : "DataTable dt=new DataTable();") + Environment.NewLine +
 					"da.Fill(dt);" + Environment.NewLine +
 					"Command.Connection.Close();" + Environment.NewLine +
 					"Command.Connection.Dispose();" + Environment.NewLine +
@@ -457,7 +462,7 @@ namespace Soldalio.TableToDotNetClass
 				// "value.Length > 50".
 				Sql_CS.Write("value.Length > {1}", FieldName, Precision);
 
-				condition.Condition = new CodeSnippetExpression(Sql_CS.ToString());
+				condition.Condition = new CodeBinaryOperatorExpression(new CodeBinaryOperatorExpression(new CodeVariableReferenceExpression("value"), CodeBinaryOperatorType.IdentityInequality, new CodePrimitiveExpression(null)), CodeBinaryOperatorType.BooleanAnd, new CodeSnippetExpression(Sql_CS.ToString()));
 
 				Sql_CS.Close();
 

@@ -2,8 +2,10 @@ namespace Soldalio.TableToDotNetClass.Tests
 {
 	using System;
 	using System.CodeDom.Compiler;
+	using System.Data;
 	using System.Diagnostics;
 	using System.IO;
+	using System.Linq;
 	using System.Net;
 	using System.Net.Sockets;
 	using System.Reflection;
@@ -38,7 +40,7 @@ namespace Soldalio.TableToDotNetClass.Tests
 	public class TableToNetClassTests : IClassFixture<ShopServer>
 	{
 		// Product's columns: the property name, its index in each language's type names, and the SqlDbType of its parameter.
-		static readonly string[] Columns = { "ProductIdentifier 0 Int", "Name 1 VarChar", "Description 1 VarChar", "Details 1 Text", "InStock 2 Bit", "Added 3 DateTime", "Updated 3 SmallDateTime", "Weight 4 Decimal", "Discount 4 Decimal", "Price 4 Money", "Code 5 UniqueIdentifier" };
+		static readonly string[] Columns = { "ProductIdentifier 0 Int", "Name 1 VarChar", "Description 1 VarChar", "Details 1 Text", "InStock 2 Bit", "Added 3 DateTime", "Updated 3 SmallDateTime", "Weight 4 Decimal", "Discount 4 Decimal", "Price 4 Money", "Code 5 UniqueIdentifier", "Maker 1 VarChar" };
 
 		// Per language: the provider, extension, property pattern, the mapped type names and the static GetList.
 		static readonly object[][] Languages =
@@ -82,24 +84,52 @@ namespace Soldalio.TableToDotNetClass.Tests
 				Assert.Contains("\"ProductInsert\"", code);
 			}
 			Assert.False(File.Exists(Path.Combine(folder, "Product.txt")));
-			Assert.DoesNotContain(";", File.ReadAllText(Path.Combine(folder, "Product.vb")));
+			Assert.Contains("var dt : DataTable = new DataTable();", File.ReadAllText(Path.Combine(folder, "Product.jse")));
+			// The connection string, with its own semicolons, is the only text the VB class quotes.
+			Assert.DoesNotContain(";", File.ReadAllText(Path.Combine(folder, "Product.vb")).Replace(shop.ConnectionString, ""));
+		}
+
+		// Writes the table's class in C# and compiles it.
+		Type Compiled(string table)
+		{
+			new TableToNetClass().DoWork(TableToNetClass.Provider.cs, Path.Combine(folder, table), table, shop.ConnectionString);
+			CompilerParameters options = new CompilerParameters(new[] { "System.dll", "System.Data.dll", "System.Xml.dll" });
+			CompilerResults built = new CSharpCodeProvider().CompileAssemblyFromFile(options, Path.Combine(folder, table + ".cs"));
+			Assert.Empty(built.Errors);
+			return built.CompiledAssembly.GetType("Table." + table);
 		}
 
 		[Fact]
 		public void TheCSharpClassCompilesAndItsVarcharSetterTrimsAndChecksTheLength()
 		{
-			new TableToNetClass().DoWork(TableToNetClass.Provider.cs, Path.Combine(folder, "Product"), "Product", shop.ConnectionString);
-			CompilerParameters options = new CompilerParameters(new[] { "System.dll", "System.Data.dll", "System.Xml.dll" });
-			CompilerResults built = new CSharpCodeProvider().CompileAssemblyFromFile(options, Path.Combine(folder, "Product.cs"));
-			Assert.Empty(built.Errors);
-
-			object product = Activator.CreateInstance(built.CompiledAssembly.GetType("Table.Product"));
+			object product = Activator.CreateInstance(Compiled("Product"));
 			PropertyInfo name = product.GetType().GetProperty("Name");
 			name.SetValue(product, "  Lamp  ");
 			Assert.Equal("Lamp", name.GetValue(product));
 			Exception tooLong = Assert.Throws<TargetInvocationException>(() => name.SetValue(product, new string('x', 51))).InnerException;
 			Assert.Equal("The value for the field 'Name' must not exceed 50 characters in length.", tooLong.Message);
-			product.GetType().GetProperty("Description").SetValue(product, new string('x', 5000));
+			PropertyInfo description = product.GetType().GetProperty("Description");
+			description.SetValue(product, new string('x', 5000));
+
+			// Null is kept as it is, with or without a length check.
+			name.SetValue(product, null);
+			description.SetValue(product, null);
+			Assert.Null(name.GetValue(product));
+			Assert.Null(description.GetValue(product));
+		}
+
+		[Fact]
+		public void TheClassInsertsThroughUpdateAndListsThroughGetListOnItsDatabase()
+		{
+			Type customer = Compiled("Customer");
+			object bob = Activator.CreateInstance(customer);
+			customer.GetProperty("CustomerId").SetValue(bob, 2);
+			customer.GetProperty("Name").SetValue(bob, "Bob");
+			customer.GetProperty("Email").SetValue(bob, "bob@example.com");
+			customer.GetMethod("Update").Invoke(bob, null);
+
+			DataTable list = (DataTable)customer.GetMethod("GetList").Invoke(null, null);
+			Assert.Equal(new object[] { "Ada", "Bob" }, list.Rows.Cast<DataRow>().Select(row => row["Name"]));
 		}
 
 		[Fact]

@@ -170,6 +170,15 @@ namespace CodeProviders
 				string text = (string)((CodePrimitiveExpression)e).Value;
 				return "\"" + text.Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"";
 			}
+			if(e is CodePrimitiveExpression && ((CodePrimitiveExpression)e).Value == null)
+			{
+				return "null";
+			}
+			if(e is CodeBinaryOperatorExpression)
+			{
+				CodeBinaryOperatorExpression b = (CodeBinaryOperatorExpression)e;
+				return "(" + Expression(b.Left) + " " + Operator(b.Operator) + " " + Expression(b.Right) + ")";
+			}
 			if(e is CodeObjectCreateExpression)
 			{
 				CodeObjectCreateExpression n = (CodeObjectCreateExpression)e;
@@ -181,6 +190,16 @@ namespace CodeProviders
 				return Member(m.Method.TargetObject, m.Method.MethodName) + Arguments(m.Parameters);
 			}
 			throw new NotSupportedException(e.GetType().Name);
+		}
+
+		static string Operator(CodeBinaryOperatorType type)
+		{
+			switch(type)
+			{
+				case CodeBinaryOperatorType.IdentityInequality: return "!=";
+				case CodeBinaryOperatorType.BooleanAnd: return "&&";
+				default: throw new NotSupportedException(type.ToString());
+			}
 		}
 
 		string Member(CodeExpression target, string name)
