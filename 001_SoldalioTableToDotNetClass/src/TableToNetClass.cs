@@ -189,7 +189,7 @@ namespace Soldalio.TableToDotNetClass
 					TrimStatement.Right = new CodeVariableReferenceExpression("value.Trim()");
 
 					// A null value is not trimmed.
-					Prop.SetStatements.Add(new CodeConditionStatement(new CodeBinaryOperatorExpression(new CodeVariableReferenceExpression("value"), CodeBinaryOperatorType.IdentityInequality, new CodePrimitiveExpression(null)), TrimStatement));
+					Prop.SetStatements.Add(new CodeConditionStatement(ValueIsNotNull(), TrimStatement));
 				}
 				CodeStatement SetStatment = CreateSetCodeStatment(FieldName, FieldType, Precision, Scale);
 				CodeStatement GetStatment = CreateGetCodeStatment(FieldName, FieldType, Precision, Scale);
@@ -462,7 +462,7 @@ namespace Soldalio.TableToDotNetClass
 				// "value.Length > 50".
 				Sql_CS.Write("value.Length > {1}", FieldName, Precision);
 
-				condition.Condition = new CodeBinaryOperatorExpression(new CodeBinaryOperatorExpression(new CodeVariableReferenceExpression("value"), CodeBinaryOperatorType.IdentityInequality, new CodePrimitiveExpression(null)), CodeBinaryOperatorType.BooleanAnd, new CodeSnippetExpression(Sql_CS.ToString()));
+				condition.Condition = new CodeBinaryOperatorExpression(ValueIsNotNull(), CodeBinaryOperatorType.BooleanAnd, new CodeSnippetExpression(Sql_CS.ToString()));
 
 				Sql_CS.Close();
 
@@ -484,6 +484,12 @@ namespace Soldalio.TableToDotNetClass
 			}
 
 			return assign;
+		}
+
+		// "value != null" in the generated setter, in every target language.
+		static CodeExpression ValueIsNotNull()
+		{
+			return new CodeBinaryOperatorExpression(new CodeVariableReferenceExpression("value"), CodeBinaryOperatorType.IdentityInequality, new CodePrimitiveExpression(null));
 		}
 
 		public CodeTypeReference FromSqlType(string Data)
