@@ -1,4 +1,4 @@
-Imports TableToNetClass
+Imports Soldalio.TableToDotNetClass.TableToNetClass
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.IO
