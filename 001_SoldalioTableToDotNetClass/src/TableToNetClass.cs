@@ -428,15 +428,12 @@ namespace Soldalio.TableToDotNetClass
 
 		public CodeStatement CreateGetCodeStatment(string FieldName, string FieldType, int Precision, int Scale)
 		{
-			FieldType = FieldType.ToLower();
-
 			CodeMethodReturnStatement retStatement = new CodeMethodReturnStatement();
 			// An argument reference is emitted as a bare name, so this returns the backing field
 			// "_" + FieldName.
 			retStatement.Expression = new CodeArgumentReferenceExpression("_" + FieldName);
-			CodeStatement ret = (CodeStatement)retStatement;
 
-			return ret;
+			return retStatement;
 		}
 
 		public CodeStatement CreateSetCodeStatment(string FieldName, string FieldType, int Precision, int Scale)
@@ -447,7 +444,7 @@ namespace Soldalio.TableToDotNetClass
 			ass.Left = new CodeVariableReferenceExpression("_" + FieldName);
 			ass.Right = new CodeVariableReferenceExpression("value");
 
-			CodeStatement assign = (CodeStatement)ass;
+			CodeStatement assign = ass;
 						
 			// A precision of -1 means the column reported no precision, and then no length check
 			// is emitted. Text columns always get a plain assignment.
@@ -457,10 +454,8 @@ namespace Soldalio.TableToDotNetClass
 
 				StringWriter Sql_CS = new StringWriter();
 
-				// Only placeholder {1} appears in the format string, so FieldName is ignored and
-				// Precision is written in. For example, a precision of 50 yields the snippet
-				// "value.Length > 50".
-				Sql_CS.Write("value.Length > {1}", FieldName, Precision);
+				// For example, a precision of 50 yields the snippet "value.Length > 50".
+				Sql_CS.Write("value.Length > {0}", Precision);
 
 				condition.Condition = new CodeBinaryOperatorExpression(ValueIsNotNull(), CodeBinaryOperatorType.BooleanAnd, new CodeSnippetExpression(Sql_CS.ToString()));
 
@@ -480,7 +475,7 @@ namespace Soldalio.TableToDotNetClass
 
 				condition.TrueStatements.Add(exception);
 				
-				assign = (CodeStatement)condition;
+				assign = condition;
 			}
 
 			return assign;
