@@ -254,19 +254,19 @@ namespace Soldalio.TableToDotNetClass
 			
 			method.Name = "Insert";
 
-			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
-			method.Statements.Add(c1);
+			CodeVariableDeclarationStatement ConnectionDeclaration = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
+			method.Statements.Add(ConnectionDeclaration);
 
 			// The command text is the table name plus "Insert", which must name an existing stored
 			// procedure on the server.
-			CodeVariableDeclarationStatement c2 = new CodeVariableDeclarationStatement(typeof(SqlCommand), "Command", new CodeObjectCreateExpression(typeof(SqlCommand), new CodePrimitiveExpression(ClassName + "Insert"), new CodeVariableReferenceExpression("Connection")));
-			method.Statements.Add(c2);
+			CodeVariableDeclarationStatement CommandDeclaration = new CodeVariableDeclarationStatement(typeof(SqlCommand), "Command", new CodeObjectCreateExpression(typeof(SqlCommand), new CodePrimitiveExpression(ClassName + "Insert"), new CodeVariableReferenceExpression("Connection")));
+			method.Statements.Add(CommandDeclaration);
 
 			CodeAssignStatement AssignCommandType = new CodeAssignStatement(new CodeFieldReferenceExpression(new CodeVariableReferenceExpression("Command"), "CommandType"), new CodeFieldReferenceExpression(new CodeTypeReferenceExpression("CommandType"), "StoredProcedure"));
 			method.Statements.Add(AssignCommandType);
 
-			CodeVariableDeclarationStatement c3 = new CodeVariableDeclarationStatement(typeof(SqlParameterCollection), "ParamList", new CodeFieldReferenceExpression(new CodeVariableReferenceExpression("Command"), "Parameters"));
-			method.Statements.Add(c3);
+			CodeVariableDeclarationStatement ParamListDeclaration = new CodeVariableDeclarationStatement(typeof(SqlParameterCollection), "ParamList", new CodeFieldReferenceExpression(new CodeVariableReferenceExpression("Command"), "Parameters"));
+			method.Statements.Add(ParamListDeclaration);
 
 			ArrayList ParamsList = new ArrayList();
 
@@ -282,11 +282,11 @@ namespace Soldalio.TableToDotNetClass
 
 				// The SqlDbType member name comes from the enum's ToString, so the generated code
 				// names the same member, such as SqlDbType.Int.
-				CodeVariableDeclarationStatement c4 = new CodeVariableDeclarationStatement(typeof(SqlParameter), varName, new CodeMethodInvokeExpression(new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("ParamList"), "Add"), new CodePrimitiveExpression("@" + FieldName), new CodeFieldReferenceExpression(new CodeTypeReferenceExpression(typeof(SqlDbType)), tbType.ToString())));
-				method.Statements.Add(c4);
+				CodeVariableDeclarationStatement ParameterDeclaration = new CodeVariableDeclarationStatement(typeof(SqlParameter), varName, new CodeMethodInvokeExpression(new CodeMethodReferenceExpression(new CodeVariableReferenceExpression("ParamList"), "Add"), new CodePrimitiveExpression("@" + FieldName), new CodeFieldReferenceExpression(new CodeTypeReferenceExpression(typeof(SqlDbType)), tbType.ToString())));
+				method.Statements.Add(ParameterDeclaration);
 
-				CodeAssignStatement c5 = new CodeAssignStatement(new CodeFieldReferenceExpression(new CodeVariableReferenceExpression(varName), "Value"), new CodeFieldReferenceExpression(new CodeThisReferenceExpression(), FieldName));
-				ParamsList.Add(c5);
+				CodeAssignStatement ValueAssignment = new CodeAssignStatement(new CodeFieldReferenceExpression(new CodeVariableReferenceExpression(varName), "Value"), new CodeFieldReferenceExpression(new CodeThisReferenceExpression(), FieldName));
+				ParamsList.Add(ValueAssignment);
 			}
 
 			// The value assignments are held back and appended only after every ParamList.Add
@@ -327,19 +327,19 @@ namespace Soldalio.TableToDotNetClass
 			method.ReturnType = RetTypeRef;
 
 
-			CodeVariableDeclarationStatement c1 = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
-			method.Statements.Add(c1);
+			CodeVariableDeclarationStatement ConnectionDeclaration = new CodeVariableDeclarationStatement(typeof(SqlConnection), "Connection", new CodeObjectCreateExpression(typeof(SqlConnection), new CodePrimitiveExpression(ConnectionString)));
+			method.Statements.Add(ConnectionDeclaration);
 
 			// The command text is the table name plus "Select", run as a stored procedure.
-			CodeVariableDeclarationStatement c2 = new CodeVariableDeclarationStatement(typeof(SqlCommand), "Command", new CodeObjectCreateExpression(typeof(SqlCommand), new CodePrimitiveExpression(ClassName + "Select"), new CodeVariableReferenceExpression("Connection")));
-			method.Statements.Add(c2);
+			CodeVariableDeclarationStatement CommandDeclaration = new CodeVariableDeclarationStatement(typeof(SqlCommand), "Command", new CodeObjectCreateExpression(typeof(SqlCommand), new CodePrimitiveExpression(ClassName + "Select"), new CodeVariableReferenceExpression("Connection")));
+			method.Statements.Add(CommandDeclaration);
 
 
 			CodeAssignStatement AssignCommandType = new CodeAssignStatement(new CodeFieldReferenceExpression(new CodeVariableReferenceExpression("Command"), "CommandType"), new CodeFieldReferenceExpression(new CodeTypeReferenceExpression("CommandType"), "StoredProcedure"));
 			method.Statements.Add(AssignCommandType);
 
-			CodeVariableDeclarationStatement c3 = new CodeVariableDeclarationStatement(typeof(SqlDataAdapter), "da", new CodeObjectCreateExpression(typeof(SqlDataAdapter)));
-			method.Statements.Add(c3);
+			CodeVariableDeclarationStatement AdapterDeclaration = new CodeVariableDeclarationStatement(typeof(SqlDataAdapter), "da", new CodeObjectCreateExpression(typeof(SqlDataAdapter)));
+			method.Statements.Add(AdapterDeclaration);
 
 			CodeSnippetStatement Snippet = new CodeSnippetStatement();
 
